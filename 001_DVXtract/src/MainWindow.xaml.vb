@@ -486,19 +486,19 @@ Partial Public Class MainWindow
                     {"FUNCTION_BLOCK_DEFINITION"},
                     r.Target, queue, seen, newlyChecked)
 
-                    Case FhxReferenceType.Module
+                    Case FhxReferenceType.ModuleClass
                         SelectAndQueueIfFound(
                     {"MODULE_CLASS"},
                     r.Target, queue, seen, newlyChecked)
 
                     ' Phase classes are looked up before recipes, and the first type that holds
                     ' the name wins.
-                    Case FhxReferenceType.BatchPhase
+                    Case FhxReferenceType.RecipeStepDefinition
                         SelectAndQueueIfFound(
                     {"BATCH_EQUIPMENT_PHASE_CLASS", "BATCH_RECIPE"},
                     r.Target, queue, seen, newlyChecked)
 
-                    Case FhxReferenceType.BatchRecipeReference
+                    Case FhxReferenceType.Recipe
                         SelectAndQueueIfFound(
                     {"BATCH_RECIPE"},
                     r.Target, queue, seen, newlyChecked)

@@ -50,7 +50,7 @@ Public NotInheritable Class FhxUsageAnalyzer
             Dim ownerObjectKey = MakeObjectKey(obj.ObjectType, obj.Identifier)
 
             For Each ref In obj.References
-                If ref.ReferenceType <> FhxReferenceType.FunctionBlock Then
+                If ref.ReferenceType <> FhxReferenceType.FunctionBlockDefinition Then
                     Continue For
                 End If
 
@@ -127,7 +127,7 @@ Public NotInheritable Class FhxUsageAnalyzer
                         End If
 
                         Dim referenceDisplayName = ownerDisplayName
-                        If ref.ReferenceType = FhxReferenceType.FunctionBlock AndAlso Not String.IsNullOrWhiteSpace(ref.ReferenceName) Then
+                        If ref.ReferenceType = FhxReferenceType.FunctionBlockDefinition AndAlso Not String.IsNullOrWhiteSpace(ref.ReferenceName) Then
                             referenceDisplayName = $"{ownerDisplayName} / {ref.ReferenceName}"
                         End If
 
