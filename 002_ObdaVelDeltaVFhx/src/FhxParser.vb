@@ -55,8 +55,9 @@ Public Class FhxParser
     Private Shared ReadOnly _rxExpressionRemComment As New Regex("^\s*REM\b.*$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
     ''' <summary>
     ''' Captures the set part of a single-quoted SET:VALUE pair, so 'MYSET:OPEN' yields MYSET.
+    ''' The set starts with no blank, so the gap between 'PARAM' := 'MYSET:OPEN' is not taken for a pair.
     ''' </summary>
-    Private Shared ReadOnly _rxExpressionNamedSetRef As New Regex("'(?<set>[^':\r\n]+):[^'\r\n]+'", RegexOptions.IgnoreCase)
+    Private Shared ReadOnly _rxExpressionNamedSetRef As New Regex("'(?<set>[^':\s][^':\r\n]*):[^'\r\n]+'", RegexOptions.IgnoreCase)
     Private Shared ReadOnly _rxPhaseClassRef As New Regex("^\s*PHASE\s+CLASS=""([^""]+)""", RegexOptions.IgnoreCase)
     Private Shared ReadOnly _rxEquipmentUnitClassRef As New Regex("^\s*EQUIPMENT_UNIT_CLASS\s*=\s*""([^""]+)""", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 

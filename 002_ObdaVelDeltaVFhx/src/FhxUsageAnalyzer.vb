@@ -58,7 +58,7 @@ Public NotInheritable Class FhxUsageAnalyzer
                     Continue For
                 End If
 
-                ' A FunctionBlock reference target is looked up as a FUNCTION_BLOCK_DEFINITION.
+                ' A FunctionBlockDefinition reference target is looked up as a FUNCTION_BLOCK_DEFINITION.
                 Dim functionBlockObjectKey = MakeObjectKey("FUNCTION_BLOCK_DEFINITION", ref.Target)
                 If Not embeddedFunctionBlockOwners.ContainsKey(functionBlockObjectKey) Then
                     embeddedFunctionBlockOwners.Add(functionBlockObjectKey, Tuple.Create(ownerObjectKey, ref.ReferenceName))

@@ -12,4 +12,16 @@ Public Class FhxFileReaderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ReadLines_DecodesWindows1252WithoutByteOrderMark()
+        Dim filePath = Path.GetTempFileName()
+        Try
+            File.WriteAllBytes(filePath, Text.Encoding.Latin1.GetBytes("DESCRIPTION=""Température""" & vbCrLf & "END"))
+
+            Assert.Equal({"DESCRIPTION=""Température""", "END"}, FhxFileReader.ReadLines(filePath))
+        Finally
+            File.Delete(filePath)
+        End Try
+    End Sub
+
 End Class

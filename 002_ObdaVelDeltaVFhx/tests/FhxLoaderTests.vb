@@ -25,4 +25,18 @@ Public Class FhxLoaderTests
         Assert.Equal((FhxReferenceType.RecipeStepDefinition, "PH_HEAT"), (operation.References.Single().ReferenceType, operation.References.Single().Target))
     End Sub
 
+    <Fact>
+    Public Sub Parse_TakesTheNamedSetAssignedToAQuotedParameterInAnExpression()
+        Dim document = New FhxParser().Parse("inline.fhx", {
+            "MODULE_CLASS NAME=""MY_MC""",
+            " user=""ALICE"" time=1/* ""16-Dec-2025 10:00:00"" */",
+            "{",
+            "  EXPRESSION=""'^/MODE.TARGET' := 'MODE_SET:AUTO';""",
+            "}"
+        })
+
+        Dim namedSet = document.Objects.Single().References.Single()
+        Assert.Equal((FhxReferenceType.NamedSet, "MODE_SET"), (namedSet.ReferenceType, namedSet.Target))
+    End Sub
+
 End Class

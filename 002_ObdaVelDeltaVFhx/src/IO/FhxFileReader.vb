@@ -9,8 +9,9 @@ Public NotInheritable Class FhxFileReader
 
     Public Shared Function ReadLines(filePath As String) As String()
         Try
-            ' A byte-order mark picks the encoding; without one the reader decodes as UTF-8.
-            Using reader As New StreamReader(filePath, True)
+            ' A byte-order mark picks the encoding; without one the reader decodes as UTF-8 and throws
+            ' on bytes that are not UTF-8.
+            Using reader As New StreamReader(filePath, New UTF8Encoding(False, True), True)
                 Return SplitToLines(NormalizeFhxText(reader.ReadToEnd()))
             End Using
         Catch
@@ -22,13 +23,14 @@ Public NotInheritable Class FhxFileReader
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
 
         Dim encodings As Encoding() = {
-            New UTF8Encoding(False, False),
-            Encoding.Unicode,
-            Encoding.GetEncoding(1252)
+            New UTF8Encoding(False, True),
+            Encoding.GetEncoding(1252),
+            Encoding.Unicode
         }
         Dim bytes = File.ReadAllBytes(filePath)
 
-        ' Candidates are tried in order; the first one whose decoding does not throw wins.
+        ' Candidates are tried in order; the first one whose decoding does not throw wins. Windows-1252
+        ' decodes any byte, so UTF-16 LE after it is not reached.
         For Each candidateEncoding In encodings
             Try
                 Return SplitToLines(NormalizeFhxText(candidateEncoding.GetString(bytes)))
