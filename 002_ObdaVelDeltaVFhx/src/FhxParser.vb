@@ -1,12 +1,8 @@
-#Region "Namespaces"
 Imports System.Globalization
 Imports System.Text.RegularExpressions
 
 Imports ObdaVel.DeltaV.Fhx.Model
 
-#End Region
-
-#Region "Namespace"
 ''' <summary>
 ''' Parses FHX documents into the structured FHX model.
 ''' </summary>
@@ -415,4 +411,3 @@ Public Class FhxParser
         Next
     End Sub
 End Class
-#End Region

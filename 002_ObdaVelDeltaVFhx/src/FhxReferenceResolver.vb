@@ -1,8 +1,5 @@
-#Region "Namespaces"
 Imports ObdaVel.DeltaV.Fhx.Model
-#End Region
 
-#Region "Namespace"
 ''' <summary>
 ''' Static lookup only; the private constructor prevents instances.
 ''' </summary>
@@ -49,4 +46,3 @@ Public NotInheritable Class FhxReferenceResolver
     End Function
 
 End Class
-#End Region

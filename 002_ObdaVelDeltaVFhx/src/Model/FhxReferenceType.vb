@@ -1,7 +1,3 @@
-#Region "Namespaces"
-#End Region
-
-#Region "Namespace"
 Namespace Model
 
     ''' <summary>
@@ -21,4 +17,3 @@ Namespace Model
     End Enum
 
 End Namespace
-#End Region
