@@ -286,7 +286,7 @@ Public Class FhxRecipeAnalyzer
             Dim stepName As String = stepMatch.Groups(1).Value
             Dim definition As String = stepMatch.Groups(2).Value
 
-            Dim step1 As New FhxRecipeStep With {
+            Dim recipeStep As New FhxRecipeStep With {
                 .StepName = stepName,
                 .Definition = definition,
                 .DefinitionType = "Unknown",
@@ -297,23 +297,23 @@ Public Class FhxRecipeAnalyzer
             Dim resolvedRecipe As FhxRecipeInfo = Nothing
 
             If recipeInfoByName.TryGetValue(definition, resolvedRecipe) Then
-                step1.DefinitionType = GetRecipeDefinitionType(resolvedRecipe.RecipeType)
-                step1.DefinitionLoaded = True
-                step1.ResolvedRecipe = resolvedRecipe
-                step1.FhxObject = resolvedRecipe.FhxObject
+                recipeStep.DefinitionType = GetRecipeDefinitionType(resolvedRecipe.RecipeType)
+                recipeStep.DefinitionLoaded = True
+                recipeStep.ResolvedRecipe = resolvedRecipe
+                recipeStep.FhxObject = resolvedRecipe.FhxObject
             Else
                 Dim resolvedPhase As FhxObject = Nothing
 
                 If phaseObjectsByName.TryGetValue(definition, resolvedPhase) Then
-                    step1.DefinitionType = "Phase"
-                    step1.DefinitionLoaded = True
-                    step1.FhxObject = resolvedPhase
+                    recipeStep.DefinitionType = "Phase"
+                    recipeStep.DefinitionLoaded = True
+                    recipeStep.FhxObject = resolvedPhase
                 Else
-                    step1.DefinitionType = InferMissingDefinitionType(info.RecipeType)
+                    recipeStep.DefinitionType = InferMissingDefinitionType(info.RecipeType)
                 End If
             End If
 
-            info.Steps.Add(step1)
+            info.Steps.Add(recipeStep)
         Next
     End Sub
 
@@ -1600,7 +1600,7 @@ Public Class FhxRecipeAnalyzer
 
             End Select
 
-            Dim step1 = New FhxRecipeStep With {
+            Dim recipeStep = New FhxRecipeStep With {
             .StepName = stepName,
             .Definition = definition,
             .DefinitionType = definitionType,
@@ -1610,7 +1610,7 @@ Public Class FhxRecipeAnalyzer
             .Sequence = stepSequence
             }
 
-            info.Steps.Add(step1)
+            info.Steps.Add(recipeStep)
         Next
 
     End Sub
