@@ -377,7 +377,7 @@ Partial Public Class MainWindow
 
         ' The default toggle is suppressed, so the box is set by hand to the state computed from
         ' the items.
-        cb.IsChecked = If(g.CheckState Is Nothing, CType(Nothing, Boolean?), g.CheckState.Value)
+        cb.IsChecked = g.CheckState
 
         RecountSelection()
         _vm.Notify(NameOf(MainViewModel.SelectedCount),

@@ -18,7 +18,7 @@ Public NotInheritable Class FhxExporter
     Public Shared Sub Export(document As FhxDocument, objects As IEnumerable(Of FhxObject), outputPath As String)
         If document Is Nothing Then Throw New ArgumentNullException(NameOf(document))
         If objects Is Nothing Then Throw New ArgumentNullException(NameOf(objects))
-        Export(objects.Where(Function(obj) obj IsNot Nothing).[Select](Function(obj) New FhxExportItem() With {.Document = document, .FhxObject = obj}), outputPath)
+        Export(objects.Where(Function(obj) obj IsNot Nothing).Select(Function(obj) New FhxExportItem() With {.Document = document, .FhxObject = obj}), outputPath)
     End Sub
 
     ''' <summary>
@@ -38,7 +38,7 @@ Public NotInheritable Class FhxExporter
         For Each document As FhxDocument In documentOrder.Keys
             objectBlockIndexes(document) = BuildObjectBlockIndex(document)
         Next
-        Dim combinedBlockOrder As Dictionary(Of String, Integer) = BuildCombinedBlockTypeOrder(documentOrder.OrderBy(Function(pair) pair.Value).[Select](Function(pair) pair.Key).ToList())
+        Dim combinedBlockOrder As Dictionary(Of String, Integer) = BuildCombinedBlockTypeOrder(documentOrder.OrderBy(Function(pair) pair.Value).Select(Function(pair) pair.Key).ToList())
         ' The sort keys are combined block position, then DocumentOrder, then StartLine. The
         ' dependency pass uses this order as its tie-breaker.
         Dim sourceOrdered As List(Of FhxExportItem) = exportItems.OrderBy(Function(item) GetCombinedBlockOrder(item, objectBlockIndexes, combinedBlockOrder)).ThenBy(Function(item) item.DocumentOrder).ThenBy(Function(item) item.FhxObject.StartLine).ToList()

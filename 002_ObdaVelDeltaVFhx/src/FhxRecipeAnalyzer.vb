@@ -431,10 +431,8 @@ Public Class FhxRecipeAnalyzer
         stepItem As FhxRecipeStep,
         path As HashSet(Of String)) As FhxRecipeTreeNode
 
-        Dim displayName As String = stepItem.StepName
-
         Dim node As New FhxRecipeTreeNode With {
-            .DisplayName = displayName,
+            .DisplayName = stepItem.StepName,
             .Definition = stepItem.Definition,
             .DefinitionType = stepItem.DefinitionType,
             .Status = stepItem.DefinitionStatus,

@@ -23,12 +23,8 @@ Public NotInheritable Class FhxComparisonNormalizer
     Public Shared Function NormalizeLine(ByVal line As String) As String
         If line Is Nothing Then Return String.Empty
 
-        Dim result As String = line
-
         ' Only trailing whitespace is removed, so indentation differences still count.
-        result = result.TrimEnd()
-
-        Return result
+        Return line.TrimEnd()
     End Function
 
     Public Shared Function IsUserTimeLine(ByVal line As String) As Boolean
